@@ -29,7 +29,6 @@ Module Wczytaj_CSV_z_US
     ''' </summary>
     Public Sub Wczytaj_plik_CSV_z_US_Sprzedaz(ByVal _form As Object)
 
-        Dim Dt As New DataTable
         _form.Button_Zapisz.Enabled = False
         _form.Button_Zapisz.text = "Rozpocznij import"
 
@@ -117,6 +116,7 @@ Module Wczytaj_CSV_z_US
         Dim l1 As Integer = 0
         Dim l2 As Integer = 0
         For Each _Plik In List_Pliki
+            Dim Dt As New DataTable
             ' The progress window is shown again for each file because it is hidden at the end of
             ' every pass.
             JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
@@ -642,7 +642,6 @@ Module Wczytaj_CSV_z_US
     ''' </summary>
     Public Sub Wczytaj_plik_CSV_z_US_Zakup(ByVal _form As Object)
 
-        Dim Dt As New DataTable
         _form.Button_Zapisz.Enabled = False
         _form.Button_Zapisz.text = "Rozpocznij import"
 
@@ -718,6 +717,7 @@ Module Wczytaj_CSV_z_US
         Dim l1 As Integer = 0
         Dim l2 As Integer = 0
         For Each _Plik In List_Pliki
+            Dim Dt As New DataTable
             JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
             l1 += 1
             JK_Progres.Label.Text = "Wczytywanie danych (plik " & l1 & " z " & List_Pliki.Count & " )..."
@@ -730,7 +730,7 @@ Module Wczytaj_CSV_z_US
                 _SR.Close()
                 _Tresc_caly_plik = _Tresc_caly_plik.Replace(Chr(10), Chr(13) + Chr(10))
                 '*******tworzę temp plik
-                Dim _SW As New StreamWriter(Mid(_Plik, 1, InStrRev(_Plik, "\")) & "tmp_plik.csv", False)
+                Dim _SW As New StreamWriter(Mid(_Plik, 1, InStrRev(_Plik, "\")) & "tmp_plik.csv", False, myEncoding)
                 _SW.Write(_Tresc_caly_plik)
                 _SW.Flush()
                 _SW.Close()
@@ -760,7 +760,7 @@ Module Wczytaj_CSV_z_US
                 End Using
                 '##################################################################################### 
                 Dim _PrOLEDB As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Mid(_Plik, 1,
-                                         InStrRev(_Plik, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1;CharacterSet=65001"""
+                                         InStrRev(_Plik, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1;ImportMixedTypes=Text" & CharacterSet & """"
                 Dim _cmdText_OLEDB As String = "SELECT " & IIf(_Czy_Wersja_Demo, " TOP  10 ", "") & " * FROM [" & "tmp_plik.csv" & "]   "
 
                 Dim _conn_OLEDB As New OleDb.OleDbConnection(_PrOLEDB)
