@@ -39,7 +39,9 @@ Friend Module Pomoc
                              End Try
                              _Koniec.Set()
                          End Sub)
-            _Koniec.Wait()
+            If Not _Koniec.Wait(TimeSpan.FromMinutes(2)) Then
+                Throw New TimeoutException("Okna: " & String.Join(", ", Application.OpenForms.Cast(Of Form).Select(Function(f) f.GetType.Name & " '" & f.Text & "' " & f.Visible)))
+            End If
         End Using
         If _Blad IsNot Nothing Then Throw New Exception(_Blad.Message, _Blad)
     End Sub
@@ -59,27 +61,26 @@ Friend Module Pomoc
     ''' <summary>
     ''' Clicks the button with the folder check box set as given, answers the file dialog with
     ''' the path, the folder dialog with OK and each message box with OK, and returns the titles
-    ''' of the message boxes.
+    ''' of the message boxes. A dialog still open at the next tick is answered again.
     ''' </summary>
     Public Function Kliknij(ByVal Przycisk As Button, ByVal Folder As Boolean, Optional ByVal Sciezka As String = "") As List(Of String)
         Global.JK_ImportVAT_z_US.My.MyProject.Forms.Form1.CheckBox_Wszystkie_Pliki.Checked = Folder
         Dim _Komunikaty As New List(Of String)
-        Dim _Odpowiedziane As New HashSet(Of Form)
+        Dim _Widziane As New HashSet(Of Form)
         Dim _Zegar As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler _Zegar.Tick,
             Sub()
                 Dim _Przycisk As Button = Nothing
                 For Each _Okno As Form In Application.OpenForms
-                    If TypeOf _Okno Is Form1 OrElse TypeOf _Okno Is JK_Bibliotekax_4.JK_Progress OrElse _Odpowiedziane.Contains(_Okno) OrElse Not _Okno.Visible Then Continue For
+                    If TypeOf _Okno Is Form1 OrElse TypeOf _Okno Is JK_Bibliotekax_4.JK_Progress OrElse Not _Okno.Visible Then Continue For
                     Dim _Kontrolki = Wszystkie(_Okno)
                     Dim _Nazwa = _Kontrolki.OfType(Of ComboBox).FirstOrDefault(Function(c) c.Text = "*.csv")
                     If _Nazwa IsNot Nothing Then
                         _Nazwa.Text = Sciezka
-                    ElseIf _Okno.GetType.Name = "MessageBoxForm" Then
+                    ElseIf _Okno.GetType.Name = "MessageBoxForm" AndAlso _Widziane.Add(_Okno) Then
                         _Komunikaty.Add(_Okno.Text)
                     End If
                     _Przycisk = _Kontrolki.OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Open" OrElse b.Text = "OK")
-                    If _Przycisk IsNot Nothing Then _Odpowiedziane.Add(_Okno)
                     Exit For
                 Next
                 If _Przycisk IsNot Nothing Then
