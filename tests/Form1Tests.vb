@@ -171,7 +171,7 @@ Public Class Form1Tests
                         Dim _Form = Otworz_Form1()
                         Rejestr_Zapisz("Typ kodowania pliku", "UTF-8", False)
                         Dim _Folder = Nowy_Folder()
-                        Dim _Pusty = Zapisz_CSV(_Folder, "a_pusty.csv", Encoding.UTF8)
+                        Dim _Pusty = Path.Combine(_Folder, "a_pusty.csv")
                         File.WriteAllBytes(_Pusty, {})
                         Zapisz_CSV(_Folder, "b_dobry.csv", Encoding.UTF8, SPRZEDAZ,
                                    Wiersz(SPRZEDAZ, "DOWODSPRZEDAZY=FV/1", "K_19=100.00", "K_20=23.00"),

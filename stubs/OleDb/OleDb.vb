@@ -99,7 +99,7 @@ Namespace OleDb
                 _Tekst = _Czytnik.ReadToEnd
             End Using
             Dim _Wiersze As New List(Of String)(_Tekst.Split(ChrW(10)))
-            If _Schemat.ContainsKey("ColNameHeader") AndAlso _Schemat("ColNameHeader").ToUpper = "TRUE" AndAlso _Wiersze.Count > 0 Then _Wiersze.RemoveAt(0)
+            If _Schemat.ContainsKey("ColNameHeader") AndAlso _Schemat("ColNameHeader").ToUpper = "TRUE" Then _Wiersze.RemoveAt(0)
 
             Dim _Dodane As Integer = 0
             For Each _Wiersz In _Wiersze
