@@ -36,7 +36,6 @@ Module Wczytaj_CSV_z_US
     ''' DOWODSPRZEDAZY must exist, otherwise the file fails. The address column is optional.
     ''' </summary>
     Sub Wczytaj_plik_CSV_z_US_Sprzedaz(ByVal _form As Object)
-        Dim DT As New DataTable
         ' Disabled while files are loaded, and enabled again after each file is grouped.
         _form.Button_Zapisz.Enabled = False
         _form.Button_Zapisz.text = "Rozpocznij import"
@@ -92,21 +91,21 @@ Module Wczytaj_CSV_z_US
         End If
 
         _form.Refresh()
-        OBS_dopisek = ";CharacterSet=65001"
+        OBS_dopisek = ";CharacterSet=ANSI"
         OBS_encodgi = System.Text.Encoding.Default
 
-        ' An unknown or empty setting keeps the defaults set above: Encoding.Default for reading
-        ' and CharacterSet=65001 for the driver.
+        ' An unknown or empty setting keeps the defaults set above: the ANSI code page for
+        ' reading, for the temp copy and for the driver.
         Select Case Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
             Case "windows-1250".ToUpper
                 OBS_encodgi = System.Text.Encoding.Default
-                OBS_dopisek = ";windows-1250"
+                OBS_dopisek = ";CharacterSet=1250"
             Case "UTF-8".ToUpper
                 OBS_encodgi = System.Text.Encoding.UTF8
                 OBS_dopisek = ";CharacterSet=65001"
             Case "CP852".ToUpper
                 OBS_encodgi = System.Text.Encoding.GetEncoding(852)
-                OBS_dopisek = "CP852"
+                OBS_dopisek = ";CharacterSet=ANSI"
         End Select
 
 
@@ -119,6 +118,7 @@ Module Wczytaj_CSV_z_US
         Wczytano = 0
 
         For Each Plikm In LISTA_PLIKOW
+            Dim DT As New DataTable
             module_jk_progres.JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
             liczba_plikow += 1
             JK_Progres.Label.Text = "Wczytywanie danych (plik " & liczba_plikow & " z " & LISTA_PLIKOW.Count & " )..."
@@ -130,8 +130,8 @@ Module Wczytaj_CSV_z_US
                 readStream1.Close()
 
                 ' Bare LF line ends are widened so that every row ends in CRLF before the text
-                ' driver reads the temp copy.
-                tmp = tmp.Replace(vbLf, vbCrLf)
+                ' driver reads the temp copy; CRLF stays as it is.
+                tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 ' This part keeps the folder with its trailing backslash, e.g. C:\Rej\s.csv gives
                 ' C:\Rej\. The temp copy, schema.ini and the Data Source all use that folder.
                 Dim OBS_writeStream1 As New StreamWriter(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "tmp_plik.csv", False, OBS_encodgi)
@@ -154,10 +154,11 @@ Module Wczytaj_CSV_z_US
 
                         Dim reader1 As New StreamReader(Plikm, OBS_encodgi)
                         ' The header is read from the source file, not the temp copy. An empty
-                        ' file makes ReadLine return Nothing, and the outer catch reports the
-                        ' file.
-                        Dim fields As String() = reader1.ReadLine().Split(CChar(";"))
+                        ' file makes ReadLine return Nothing, Split throws after the file is
+                        ' closed, and the outer catch reports the file.
+                        Dim naglowek As String = reader1.ReadLine()
                         reader1.Close()
+                        Dim fields As String() = naglowek.Split(CChar(";"))
                         ' Each header name becomes a Text column 100 wide. All values therefore
                         ' arrive as strings and are converted by the code below.
                         For i As Integer = 1 To fields.Length
@@ -605,7 +606,6 @@ Module Wczytaj_CSV_z_US
     ''' to K_47 amounts.
     ''' </summary>
     Sub Wczytaj_plik_CSV_z_US_Zakup(ByVal _form As Object)
-        Dim DT As New DataTable
         _form.Button_Zapisz.Enabled = False
         _form.Button_Zapisz.text = "Rozpocznij import"
 
@@ -653,20 +653,20 @@ Module Wczytaj_CSV_z_US
 
         End If
         _form.Refresh()
-        OBS_dopisek = ";CharacterSet=65001"
+        OBS_dopisek = ";CharacterSet=ANSI"
         OBS_encodgi = System.Text.Encoding.Default
 
 
         Select Case Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
             Case "windows-1250".ToUpper
                 OBS_encodgi = System.Text.Encoding.Default
-                OBS_dopisek = ";windows-1250"
+                OBS_dopisek = ";CharacterSet=1250"
             Case "UTF-8".ToUpper
                 OBS_encodgi = System.Text.Encoding.UTF8
                 OBS_dopisek = ";CharacterSet=65001"
             Case "CP852".ToUpper
                 OBS_encodgi = System.Text.Encoding.GetEncoding(852)
-                OBS_dopisek = "CP852"
+                OBS_dopisek = ";CharacterSet=ANSI"
         End Select
 
         _typ_kodowania = Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
@@ -676,7 +676,7 @@ Module Wczytaj_CSV_z_US
         Wczytano = 0
 
         For Each Plikm In LISTA_PLIKOW
-
+            Dim DT As New DataTable
             module_jk_progres.JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
             liczba_plikow += 1
             JK_Progres.Label.Text = "Wczytywanie danych (plik " & liczba_plikow & " z " & LISTA_PLIKOW.Count & " )..."
@@ -687,11 +687,10 @@ Module Wczytaj_CSV_z_US
                 Dim tmp As String = readStream1.ReadToEnd()
                 readStream1.Close()
 
-                tmp = tmp.Replace(vbLf, vbCrLf)
-                ' The temp copy is written with StreamWriter's default UTF-8. This matches
-                ' CharacterSet=65001 in the connection string below, so the encoding setting
-                ' affects only how the source is read.
-                Dim OBS_writeStream1 As New StreamWriter(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "tmp_plik.csv", False)
+                tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
+                ' The temp copy is written in the encoding the source was read with, and the
+                ' connection string below tells the driver so, as in the sales reader.
+                Dim OBS_writeStream1 As New StreamWriter(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "tmp_plik.csv", False, OBS_encodgi)
                 OBS_writeStream1.Write(tmp)
                 OBS_writeStream1.Flush()
                 OBS_writeStream1.Close()
@@ -707,8 +706,9 @@ Module Wczytaj_CSV_z_US
                         writer.WriteLine("DateTimeFormat=dd-MMM-yy")
 
                         Dim reader1 As New StreamReader(Plikm, OBS_encodgi)
-                        Dim fields As String() = reader1.ReadLine().Split(CChar(";"))
+                        Dim naglowek As String = reader1.ReadLine()
                         reader1.Close()
+                        Dim fields As String() = naglowek.Split(CChar(";"))
                         For i As Integer = 1 To fields.Length
                             writer.WriteLine("Col" & i & "=" & fields(i - 1) & " Text Width 100")
                         Next
@@ -720,7 +720,7 @@ Module Wczytaj_CSV_z_US
 
 
                 Dim conn As String
-                conn = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Mid(Plikm, 1, InStrRev(Plikm, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1;CharacterSet=65001"""
+                conn = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Mid(Plikm, 1, InStrRev(Plikm, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1" & OBS_dopisek & """"
 
                 Dim polecenie As String
 

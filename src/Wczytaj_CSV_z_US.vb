@@ -89,8 +89,8 @@ Module Wczytaj_CSV_z_US
 
         _form.Refresh()
         ' These defaults apply when the stored setting is missing or not one of the three names:
-        ' the system ANSI code page for reading, and 65001 (UTF-8) for the driver.
-        Dim CharacterSet As String = ";CharacterSet=65001"
+        ' the system ANSI code page for reading, for the copy and for the driver.
+        Dim CharacterSet As String = ";CharacterSet=ANSI"
 
         Dim myEncoding As Text.Encoding
         myEncoding = Text.Encoding.Default
@@ -99,17 +99,17 @@ Module Wczytaj_CSV_z_US
         Select Case Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
             Case "windows-1250".ToUpper
                 myEncoding = Text.Encoding.Default
-                CharacterSet = ";windows-1250"
+                CharacterSet = ";CharacterSet=1250"
             Case "UTF-8".ToUpper
                 myEncoding = Text.Encoding.UTF8
                 CharacterSet = ";CharacterSet=65001"
             Case "CP852".ToUpper
                 myEncoding = Text.Encoding.GetEncoding(852)
-                CharacterSet = "CP852"
+                CharacterSet = ";CharacterSet=ANSI"
         End Select
 
-        ' Only CP852 changes how names and addresses are handled: they pass through
-        ' JK_Konwertuj_Tekst before use.
+        ' Only CP852 changes how names and addresses are handled: the driver reads the copy in the
+        ' ANSI code page, so they pass through JK_Konwertuj_Tekst before use.
         Dim _RodzajKodowania As String = Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
         '##################################################################################### 
         _Dokumenty.Dokumenty_VAT = Nothing
@@ -131,9 +131,9 @@ Module Wczytaj_CSV_z_US
                 Dim _Tresc_caly_plik As String = _SR.ReadToEnd
 
                 _SR.Close()
-                ' Each LF gets a CR in front, so files with bare LF line ends still split into
-                ' rows for the text driver. Only the temporary copy is changed.
-                _Tresc_caly_plik = _Tresc_caly_plik.Replace(Chr(10), Chr(13) + Chr(10))
+                ' Each bare LF gets a CR in front, so files with bare LF line ends still split into
+                ' rows for the text driver; CR LF stays as it is. Only the temporary copy is changed.
+                _Tresc_caly_plik = _Tresc_caly_plik.Replace(Chr(13) + Chr(10), Chr(10)).Replace(Chr(10), Chr(13) + Chr(10))
 
                 '##################################################################################### 
                 '*******tworzę temp plik
@@ -159,10 +159,11 @@ Module Wczytaj_CSV_z_US
                         Writer.WriteLine("DateTimeFormat=dd-MMM-yy")
 
                         Dim _SR2 As New StreamReader(_Plik, myEncoding)
-                        ' ReadLine returns Nothing on an empty file, so Split throws and the file
-                        ' ends in the error message below.
-                        Dim _Naglowki() As String = _SR2.ReadLine.Split(";")
+                        Dim _Naglowek As String = _SR2.ReadLine
                         _SR2.Close()
+                        ' ReadLine returns Nothing on an empty file, so Split throws, with the file
+                        ' already closed, and the file ends in the error message below.
+                        Dim _Naglowki() As String = _Naglowek.Split(";")
                         For i As Integer = 1 To _Naglowki.Length
                             ' Every column is declared Text under the header names of the original
                             ' file, so amounts and dates reach the code as strings. That is why
@@ -693,7 +694,7 @@ Module Wczytaj_CSV_z_US
         '##################################################################################### 
 
         _form.Refresh()
-        Dim CharacterSet As String = ";CharacterSet=65001"
+        Dim CharacterSet As String = ";CharacterSet=ANSI"
 
         Dim myEncoding As Text.Encoding
         myEncoding = Text.Encoding.Default
@@ -702,13 +703,13 @@ Module Wczytaj_CSV_z_US
         Select Case Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
             Case "windows-1250".ToUpper
                 myEncoding = Text.Encoding.Default
-                CharacterSet = ";windows-1250"
+                CharacterSet = ";CharacterSet=1250"
             Case "UTF-8".ToUpper
                 myEncoding = Text.Encoding.UTF8
                 CharacterSet = ";CharacterSet=65001"
             Case "CP852".ToUpper
                 myEncoding = Text.Encoding.GetEncoding(852)
-                CharacterSet = "CP852"
+                CharacterSet = ";CharacterSet=ANSI"
         End Select
 
         Dim _RodzajKodowania As String = Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
@@ -728,7 +729,7 @@ Module Wczytaj_CSV_z_US
                 Dim _SR As New StreamReader(_Plik, myEncoding)
                 Dim _Tresc_caly_plik As String = _SR.ReadToEnd
                 _SR.Close()
-                _Tresc_caly_plik = _Tresc_caly_plik.Replace(Chr(10), Chr(13) + Chr(10))
+                _Tresc_caly_plik = _Tresc_caly_plik.Replace(Chr(13) + Chr(10), Chr(10)).Replace(Chr(10), Chr(13) + Chr(10))
                 '*******tworzę temp plik
                 Dim _SW As New StreamWriter(Mid(_Plik, 1, InStrRev(_Plik, "\")) & "tmp_plik.csv", False, myEncoding)
                 _SW.Write(_Tresc_caly_plik)
@@ -745,8 +746,9 @@ Module Wczytaj_CSV_z_US
                         Writer.WriteLine("DateTimeFormat=dd-MMM-yy")
 
                         Dim _SR2 As New StreamReader(_Plik, myEncoding)
-                        Dim _Naglowki() As String = _SR2.ReadLine.Split(";")
+                        Dim _Naglowek As String = _SR2.ReadLine
                         _SR2.Close()
+                        Dim _Naglowki() As String = _Naglowek.Split(";")
                         For i As Integer = 1 To _Naglowki.Length
                             Writer.WriteLine("Col" & i & "=" & _Naglowki(i - 1) & " Text Width 100")
                         Next
@@ -895,7 +897,7 @@ Module Wczytaj_CSV_z_US
 
 
                                 End Select
-                                .Typ_NB = Dokument_Typ_NB_Enum.Nalezny
+                                .Typ_NB = Dokument_Typ_NB_Enum.Naliczony
 
                                 .Waluta = "PLN"
                                 .FormaPlatnosci = "przelew"

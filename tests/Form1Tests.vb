@@ -107,6 +107,7 @@ Public Class Form1Tests
                         With _Dok(0)
                             Assert.Equal(Dokument_VAT_Class._TypRejestru.Zakup, .TypRejestru)
                             Assert.Equal("Zakup", .Rejestr)
+                            Assert.Equal(Dokument_Typ_NB_Enum.Naliczony, .Typ_NB)
                             Assert.Equal(New Date(2024, 1, 5), .DataWystawienia)
                             Assert.Equal(New Date(2024, 1, 2), .DataOperacji)
                             Assert.Equal("PL", .Podmiot.Kraj)
@@ -133,6 +134,7 @@ Public Class Form1Tests
     <Theory>
     <InlineData("windows-1250", 1250)>
     <InlineData("CP852", 852)>
+    <InlineData("", 1250)>
     Public Sub Sprzedaz_w_kodowaniu_z_ustawienia(ByVal Ustawienie As String, ByVal Strona_Kodowa As Integer)
         Na_Watku_UI(Sub()
                         Dim _Form = Otworz_Form1()

@@ -4,6 +4,7 @@ Public Module JK_Struktury
 
     Public Enum Dokument_Typ_NB_Enum
         Nalezny
+        Naliczony
     End Enum
 
     Public Enum StawkaVAT_Flaga_Enum
