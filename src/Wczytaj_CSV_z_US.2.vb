@@ -813,6 +813,7 @@ Module Wczytaj_CSV_z_US
 
                             Catch ex As Exception
                                 oo()
+                                _Bledy_Obsluga_Komunikatow_Catch("#CBłąd rozpoznania dat!", ex, _Tlo.Pomaranczowy, _Ikona.Wykrzyknik)
                             End Try
 
                             Dim OBS_kod_kontrahenta As String = (Row("NRDOSTAWCY") & "").ToString.Trim.ToUpper.Replace("BRAK", "").Replace("0,00", "").Trim

@@ -851,9 +851,10 @@ Module Wczytaj_CSV_z_US
                                     End If
 
                                 Catch ex As Exception
-                                    ' Date errors in purchases are dropped without a message. The
+                                    ' As in the sales load, a date error is reported, and the
                                     ' document keeps whatever dates were set before the failure.
                                     oo()
+                                    _Bledy_Obsluga_Komunikatow_Catch("#CBłąd rozpoznania dat!", ex, _Tlo.Czerwone, _Ikona.Blad)
                                 End Try
 
                                 Dim _NIP As String = CStr(r("NRDOSTAWCY") & "").ToString.Trim.ToUpper.Replace("BRAK", "").Replace("0,00", "").Trim
