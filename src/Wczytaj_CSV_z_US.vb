@@ -214,7 +214,7 @@ Module Wczytaj_CSV_z_US
                 Dt = Dt.Select("1=1", "[DOWODSPRZEDAZY] ASC").CopyToDataTable
 
                 Dim _Dok_VAT As New Dokument_VAT_Class
-                Dim _Ostani_nr_dokumentu As String = ""
+                Dim _Ostatni_nr_dokumentu As String = ""
                 l2 = 0
                 For l3 As Integer = 0 To Dt.Rows.Count - 1
 
@@ -225,9 +225,9 @@ Module Wczytaj_CSV_z_US
                         ' The comparison is trimmed and case-insensitive, so "fv/1" and "FV/1 "
                         ' extend the same document. Each further row with that number adds
                         ' positions to it.
-                        If _Ostani_nr_dokumentu.Trim.ToUpper <> r("DOWODSPRZEDAZY").ToString.Trim.ToUpper Then
+                        If _Ostatni_nr_dokumentu.Trim.ToUpper <> r("DOWODSPRZEDAZY").ToString.Trim.ToUpper Then
                             'Zapisywanie dokumentu
-                            If _Ostani_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
+                            If _Ostatni_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
                             ' AddNew above must run before this line, because _Dok_VAT is reused
                             ' for the next document number.
                             _Dok_VAT = Nothing
@@ -355,7 +355,7 @@ Module Wczytaj_CSV_z_US
                                 .FormaPlatnosci = "przelew"
 
                             End With
-                            _Ostani_nr_dokumentu = r("DOWODSPRZEDAZY").ToString.Trim.ToUpper
+                            _Ostatni_nr_dokumentu = r("DOWODSPRZEDAZY").ToString.Trim.ToUpper
                         End If
 
                         ' Netto K-17
@@ -618,7 +618,7 @@ Module Wczytaj_CSV_z_US
 
                 '##################################################################################### 
                 'Wczytywanmie ostatniego dok z pliku
-                If _Ostani_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
+                If _Ostatni_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
 
                 ' The grid and the button are refreshed after every file with the total so far,
                 ' not only the current file's documents.
@@ -790,16 +790,16 @@ Module Wczytaj_CSV_z_US
                 Dt = Dt.Select("1=1", "[DOWODZAKUPU] ASC").CopyToDataTable
 
                 Dim _Dok_VAT As New Dokument_VAT_Class
-                Dim _Ostani_nr_dokumentu As String = ""
+                Dim _Ostatni_nr_dokumentu As String = ""
                 l2 = 0
                 For l3 As Integer = 0 To Dt.Rows.Count - 1
 
                     l2 += 1
                     Dim r As DataRow = Dt.Rows(l3)
                     If CStr(r("DOWODZAKUPU") & "").ToString.Trim <> "" Then
-                        If _Ostani_nr_dokumentu.Trim.ToUpper <> r("DOWODZAKUPU").ToString.Trim.ToUpper Then
+                        If _Ostatni_nr_dokumentu.Trim.ToUpper <> r("DOWODZAKUPU").ToString.Trim.ToUpper Then
                             'Zapisywanie dokumentu
-                            If _Ostani_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
+                            If _Ostatni_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
                             _Dok_VAT = Nothing
                             '************************
                             With _Dok_VAT
@@ -904,7 +904,7 @@ Module Wczytaj_CSV_z_US
                                 .FormaPlatnosci = "przelew"
 
                             End With
-                            _Ostani_nr_dokumentu = r("DOWODZAKUPU").ToString.Trim.ToUpper
+                            _Ostatni_nr_dokumentu = r("DOWODZAKUPU").ToString.Trim.ToUpper
                         End If
 
                         'Netto K-43
@@ -978,7 +978,7 @@ Module Wczytaj_CSV_z_US
                 Next
                 '##################################################################################### 
                 'Wczytywanmie ostatniego dok z pliku
-                If _Ostani_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
+                If _Ostatni_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
 
                 JKDGV.Usun_Filtry_DGV()
                 JKDGV.Odswiez_DGV(True, _Dokumenty.Dokumenty_VAT, False)
