@@ -113,15 +113,15 @@ Module Wczytaj_CSV_z_US
         Dim _RodzajKodowania As String = Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
         '##################################################################################### 
         _Dokumenty.Dokumenty_VAT = Nothing
-        Dim l1 As Integer = 0
-        Dim l2 As Integer = 0
+        Dim _Nr_pliku As Integer = 0
+        Dim _Licznik_wierszy As Integer = 0
         For Each _Plik In List_Pliki
             Dim Dt As New DataTable
             ' The progress window is shown again for each file because it is hidden at the end of
             ' every pass.
             JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
-            l1 += 1
-            JK_Progres.Label.Text = "Wczytywanie danych (plik " & l1 & " z " & List_Pliki.Count & " )..."
+            _Nr_pliku += 1
+            JK_Progres.Label.Text = "Wczytywanie danych (plik " & _Nr_pliku & " z " & List_Pliki.Count & " )..."
             Application.DoEvents()
 
             Try
@@ -215,11 +215,11 @@ Module Wczytaj_CSV_z_US
 
                 Dim _Dok_VAT As New Dokument_VAT_Class
                 Dim _Ostatni_nr_dokumentu As String = ""
-                l2 = 0
-                For l3 As Integer = 0 To Dt.Rows.Count - 1
+                _Licznik_wierszy = 0
+                For _Nr_wiersza As Integer = 0 To Dt.Rows.Count - 1
 
-                    l2 += 1
-                    Dim r As DataRow = Dt.Rows(l3)
+                    _Licznik_wierszy += 1
+                    Dim r As DataRow = Dt.Rows(_Nr_wiersza)
                     ' Rows without a document number are skipped entirely, amounts included.
                     If CStr(r("DOWODSPRZEDAZY") & "").ToString.Trim <> "" Then
                         ' The comparison is trimmed and case-insensitive, so "fv/1" and "FV/1 "
@@ -608,9 +608,9 @@ Module Wczytaj_CSV_z_US
                         ' Messages are processed every 20 rows so the window stays responsive, and
                         ' the counter restarts for each file. Any click handled here runs in the
                         ' middle of the load.
-                        If l2 >= 20 Then
+                        If _Licznik_wierszy >= 20 Then
                             Application.DoEvents()
-                            l2 = 0
+                            _Licznik_wierszy = 0
                         End If
                     End If
 
@@ -715,13 +715,13 @@ Module Wczytaj_CSV_z_US
         Dim _RodzajKodowania As String = Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
         '##################################################################################### 
         _Dokumenty.Dokumenty_VAT = Nothing
-        Dim l1 As Integer = 0
-        Dim l2 As Integer = 0
+        Dim _Nr_pliku As Integer = 0
+        Dim _Licznik_wierszy As Integer = 0
         For Each _Plik In List_Pliki
             Dim Dt As New DataTable
             JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
-            l1 += 1
-            JK_Progres.Label.Text = "Wczytywanie danych (plik " & l1 & " z " & List_Pliki.Count & " )..."
+            _Nr_pliku += 1
+            JK_Progres.Label.Text = "Wczytywanie danych (plik " & _Nr_pliku & " z " & List_Pliki.Count & " )..."
             Application.DoEvents()
 
             '##################################################################################### 
@@ -791,11 +791,11 @@ Module Wczytaj_CSV_z_US
 
                 Dim _Dok_VAT As New Dokument_VAT_Class
                 Dim _Ostatni_nr_dokumentu As String = ""
-                l2 = 0
-                For l3 As Integer = 0 To Dt.Rows.Count - 1
+                _Licznik_wierszy = 0
+                For _Nr_wiersza As Integer = 0 To Dt.Rows.Count - 1
 
-                    l2 += 1
-                    Dim r As DataRow = Dt.Rows(l3)
+                    _Licznik_wierszy += 1
+                    Dim r As DataRow = Dt.Rows(_Nr_wiersza)
                     If CStr(r("DOWODZAKUPU") & "").ToString.Trim <> "" Then
                         If _Ostatni_nr_dokumentu.Trim.ToUpper <> r("DOWODZAKUPU").ToString.Trim.ToUpper Then
                             'Zapisywanie dokumentu
@@ -969,9 +969,9 @@ Module Wczytaj_CSV_z_US
                             oo()
                         End Try
 
-                        If l2 >= 20 Then
+                        If _Licznik_wierszy >= 20 Then
                             Application.DoEvents()
-                            l2 = 0
+                            _Licznik_wierszy = 0
                         End If
                     End If
 
