@@ -246,8 +246,8 @@ Module Wczytaj_CSV_z_US
                                         ' the date error below is shown. Dates without dots are
                                         ' assigned as they are.
                                         If InStr(r("DATAWYSTAWIENIA"), ".") > 0 Then
-                                            Dim Ttmp() As String = r("DATAWYSTAWIENIA").ToString.Split(".")
-                                            .DataWystawienia = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                            Dim _Czesci_daty() As String = r("DATAWYSTAWIENIA").ToString.Split(".")
+                                            .DataWystawienia = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
                                         Else
                                             .DataWystawienia = r("DATAWYSTAWIENIA")
                                             oo()
@@ -257,8 +257,8 @@ Module Wczytaj_CSV_z_US
                                         ' DataOperacji below falls back the other way.
                                         If IsDBNull(r("DATASPRZEDAZY")) = False Then
                                             If InStr(r("DATASPRZEDAZY"), ".") > 0 Then
-                                                Dim Ttmp() As String = r("DATASPRZEDAZY").ToString.Split(".")
-                                                .DataWystawienia = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                                Dim _Czesci_daty() As String = r("DATASPRZEDAZY").ToString.Split(".")
+                                                .DataWystawienia = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
                                             Else
                                                 .DataWystawienia = r("DATASPRZEDAZY")
                                                 oo()
@@ -268,8 +268,8 @@ Module Wczytaj_CSV_z_US
 
                                     If IsDBNull(r("DATASPRZEDAZY")) = False Then
                                         If InStr(r("DATASPRZEDAZY"), ".") > 0 Then
-                                            Dim Ttmp() As String = r("DATASPRZEDAZY").ToString.Split(".")
-                                            .DataOperacji = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                            Dim _Czesci_daty() As String = r("DATASPRZEDAZY").ToString.Split(".")
+                                            .DataOperacji = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
                                         Else
                                             .DataOperacji = r("DATASPRZEDAZY")
                                             oo()
@@ -277,8 +277,8 @@ Module Wczytaj_CSV_z_US
                                     Else
                                         If IsDBNull(r("DATAWYSTAWIENIA")) = False Then
                                             If InStr(r("DATAWYSTAWIENIA"), ".") > 0 Then
-                                                Dim Ttmp() As String = r("DATAWYSTAWIENIA").ToString.Split(".")
-                                                .DataOperacji = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                                Dim _Czesci_daty() As String = r("DATAWYSTAWIENIA").ToString.Split(".")
+                                                .DataOperacji = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
                                             Else
                                                 .DataOperacji = r("DATAWYSTAWIENIA")
                                                 oo()
@@ -812,8 +812,8 @@ Module Wczytaj_CSV_z_US
                                     ' dots are not assigned at all.
                                     If IsDBNull(r("DATAWPLYWU")) = False Then
                                         If InStr(r("DATAWPLYWU"), ".") > 0 Then
-                                            Dim Ttmp() As String = r("DATAWPLYWU").ToString.Split(".")
-                                            .DataWystawienia = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                            Dim _Czesci_daty() As String = r("DATAWPLYWU").ToString.Split(".")
+                                            .DataWystawienia = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
 
                                         Else
                                             oo()
@@ -821,8 +821,8 @@ Module Wczytaj_CSV_z_US
                                     Else
                                         If IsDBNull(r("DATAZAKUPU")) = False Then
                                             If InStr(r("DATAZAKUPU"), ".") > 0 Then
-                                                Dim Ttmp() As String = r("DATAZAKUPU").ToString.Split(".")
-                                                .DataWystawienia = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                                Dim _Czesci_daty() As String = r("DATAZAKUPU").ToString.Split(".")
+                                                .DataWystawienia = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
 
                                             Else
                                                 oo()
@@ -832,8 +832,8 @@ Module Wczytaj_CSV_z_US
 
                                     If IsDBNull(r("DATAZAKUPU")) = False Then
                                         If InStr(r("DATAZAKUPU"), ".") > 0 Then
-                                            Dim Ttmp() As String = r("DATAZAKUPU").ToString.Split(".")
-                                            .DataOperacji = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                            Dim _Czesci_daty() As String = r("DATAZAKUPU").ToString.Split(".")
+                                            .DataOperacji = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
 
                                         Else
                                             oo()
@@ -841,8 +841,8 @@ Module Wczytaj_CSV_z_US
                                     Else
                                         If IsDBNull(r("DATAWPLYWU")) = False Then
                                             If InStr(r("DATAWPLYWU"), ".") > 0 Then
-                                                Dim Ttmp() As String = r("DATAWPLYWU").ToString.Split(".")
-                                                .DataOperacji = CDate("20" & Format(CInt(Ttmp(2)), "00") & "-" & Format(CInt(Ttmp(1)), "00") & "-" & Format(CInt(Ttmp(0)), "00"))
+                                                Dim _Czesci_daty() As String = r("DATAWPLYWU").ToString.Split(".")
+                                                .DataOperacji = CDate("20" & Format(CInt(_Czesci_daty(2)), "00") & "-" & Format(CInt(_Czesci_daty(1)), "00") & "-" & Format(CInt(_Czesci_daty(0)), "00"))
 
                                             Else
                                                 oo()
