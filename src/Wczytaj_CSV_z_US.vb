@@ -133,7 +133,7 @@ Module Wczytaj_CSV_z_US
                 _SR.Close()
                 ' Each bare LF gets a CR in front, so files with bare LF line ends still split into
                 ' rows for the text driver; CR LF stays as it is. Only the temporary copy is changed.
-                _Tresc_caly_plik = _Tresc_caly_plik.Replace(Chr(13) + Chr(10), Chr(10)).Replace(Chr(10), Chr(13) + Chr(10))
+                _Tresc_caly_plik = _Tresc_caly_plik.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
 
                 '##################################################################################### 
                 '*******tworzę temp plik
@@ -729,7 +729,7 @@ Module Wczytaj_CSV_z_US
                 Dim _SR As New StreamReader(_Plik, myEncoding)
                 Dim _Tresc_caly_plik As String = _SR.ReadToEnd
                 _SR.Close()
-                _Tresc_caly_plik = _Tresc_caly_plik.Replace(Chr(13) + Chr(10), Chr(10)).Replace(Chr(10), Chr(13) + Chr(10))
+                _Tresc_caly_plik = _Tresc_caly_plik.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 '*******tworzę temp plik
                 Dim _SW As New StreamWriter(Mid(_Plik, 1, InStrRev(_Plik, "\")) & "tmp_plik.csv", False, myEncoding)
                 _SW.Write(_Tresc_caly_plik)
