@@ -221,7 +221,7 @@ Module Wczytaj_CSV_z_US
                     _Licznik_wierszy += 1
                     Dim r As DataRow = Dt.Rows(_Nr_wiersza)
                     ' Rows without a document number are skipped entirely, amounts included.
-                    If CStr(r("DOWODSPRZEDAZY") & "").ToString.Trim <> "" Then
+                    If CStr(r("DOWODSPRZEDAZY") & "").Trim <> "" Then
                         ' The comparison is trimmed and case-insensitive, so "fv/1" and "FV/1 "
                         ' extend the same document. Each further row with that number adds
                         ' positions to it.
@@ -233,7 +233,7 @@ Module Wczytaj_CSV_z_US
                             _Dok_VAT = Nothing
                             '************************
                             With _Dok_VAT
-                                .NrDokumentu = If(r("DOWODSPRZEDAZY").ToString, "").ToString.Replace("�", "")
+                                .NrDokumentu = r("DOWODSPRZEDAZY").ToString.Replace("�", "")
                                 .TypRejestru = Dokument_VAT_Class._TypRejestru.Sprzedaz
                                 .Rejestr = "Sprzedaż"
                                 ' One Try covers both dates, so a failure on the issue date also
@@ -297,18 +297,18 @@ Module Wczytaj_CSV_z_US
                                 ' "BRAK" and "0,00" are removed wherever they appear, so a missing
                                 ' number becomes an empty code. Kod keeps the whole value, and
                                 ' NIP_rozbij_na_NIP_i_kraj gets the same text.
-                                Dim _NIP As String = CStr(r("NRKONTRAHENTA") & "").ToString.Trim.ToUpper.Replace("BRAK", "").Replace("0,00", "").Trim
+                                Dim _NIP As String = CStr(r("NRKONTRAHENTA") & "").Trim.ToUpper.Replace("BRAK", "").Replace("0,00", "").Trim
                                 .Podmiot.Kod = _NIP
                                 .Podmiot.NIP_rozbij_na_NIP_i_kraj(_NIP)
                                 Select Case _RodzajKodowania.ToUpper
                                     Case "CP852".ToUpper
 
                                         .Podmiot.Nazwa_rozbij_na_123(JK_Konwertuj_Tekst(Standard_Znakow.CP852,
-                                                                                            Standard_Znakow.UTF16, CStr(r("NAZWAKONTRAHENTA") & "").ToString.Trim))
+                                                                                            Standard_Znakow.UTF16, CStr(r("NAZWAKONTRAHENTA") & "").Trim))
 
                                         If Dt.Columns.Contains("ADRESKONTRAHENTA") = True Then
                                             Dim buf_da As String = JK_Konwertuj_Tekst(Standard_Znakow.CP852,
-                                                                  Standard_Znakow.UTF16, CStr(r("ADRESKONTRAHENTA") & "").ToString.Trim)
+                                                                  Standard_Znakow.UTF16, CStr(r("ADRESKONTRAHENTA") & "").Trim)
                                             Try
                                                 ' The address is expected as "street, postcode
                                                 ' city": "Lipowa 3, 00-950 Warszawa" gives Ulica
@@ -329,10 +329,10 @@ Module Wczytaj_CSV_z_US
                                         End If
 
                                     Case Else
-                                        .Podmiot.Nazwa_rozbij_na_123(CStr(r("NAZWAKONTRAHENTA") & "").ToString.Trim)
+                                        .Podmiot.Nazwa_rozbij_na_123(CStr(r("NAZWAKONTRAHENTA") & "").Trim)
 
                                         If Dt.Columns.Contains("ADRESKONTRAHENTA") = True Then
-                                            Dim buf_da As String = CStr(r("ADRESKONTRAHENTA") & "").ToString.Trim
+                                            Dim buf_da As String = CStr(r("ADRESKONTRAHENTA") & "").Trim
 
                                             Try
                                                 .Podmiot.Adres.KodPocztowy = Mid(buf_da.Split(",")(1).Trim, 1, InStr(buf_da.Split(",")(1).Trim, " ")).Trim
@@ -796,14 +796,14 @@ Module Wczytaj_CSV_z_US
 
                     _Licznik_wierszy += 1
                     Dim r As DataRow = Dt.Rows(_Nr_wiersza)
-                    If CStr(r("DOWODZAKUPU") & "").ToString.Trim <> "" Then
+                    If CStr(r("DOWODZAKUPU") & "").Trim <> "" Then
                         If _Ostatni_nr_dokumentu.Trim.ToUpper <> r("DOWODZAKUPU").ToString.Trim.ToUpper Then
                             'Zapisywanie dokumentu
                             If _Ostatni_nr_dokumentu.Trim <> "" Then _Dokumenty.AddNew(_Dok_VAT)
                             _Dok_VAT = Nothing
                             '************************
                             With _Dok_VAT
-                                .NrDokumentu = CStr(r("DOWODZAKUPU") & "").ToString.Replace("�", "")
+                                .NrDokumentu = CStr(r("DOWODZAKUPU") & "").Replace("�", "")
                                 .TypRejestru = Dokument_VAT_Class._TypRejestru.Zakup
                                 .Rejestr = "Zakup"
                                 Try
@@ -857,19 +857,19 @@ Module Wczytaj_CSV_z_US
                                     _Bledy_Obsluga_Komunikatow_Catch("#CBłąd rozpoznania dat!", ex, _Tlo.Czerwone, _Ikona.Blad)
                                 End Try
 
-                                Dim _NIP As String = CStr(r("NRDOSTAWCY") & "").ToString.Trim.ToUpper.Replace("BRAK", "").Replace("0,00", "").Trim
+                                Dim _NIP As String = CStr(r("NRDOSTAWCY") & "").Trim.ToUpper.Replace("BRAK", "").Replace("0,00", "").Trim
                                 .Podmiot.Kod = _NIP
                                 .Podmiot.NIP_rozbij_na_NIP_i_kraj(_NIP)
                                 Select Case _RodzajKodowania.ToUpper
                                     Case "CP852".ToUpper
 
                                         .Podmiot.Nazwa_rozbij_na_123(JK_Konwertuj_Tekst(Standard_Znakow.CP852,
-                                                                                            Standard_Znakow.UTF16, CStr(r("NAZWADOSTAWCY") & "").ToString.Trim))
+                                                                                            Standard_Znakow.UTF16, CStr(r("NAZWADOSTAWCY") & "").Trim))
 
 
                                         If Dt.Columns.Contains("ADRESDOSTAWCY") = True Then
                                             Dim buf_da As String = JK_Konwertuj_Tekst(Standard_Znakow.CP852,
-                                Standard_Znakow.UTF16, CStr(r("ADRESDOSTAWCY") & "").ToString.Trim)
+                                Standard_Znakow.UTF16, CStr(r("ADRESDOSTAWCY") & "").Trim)
                                             Try
                                                 .Podmiot.Adres.KodPocztowy = Mid(buf_da.Split(",")(1).Trim, 1, InStr(buf_da.Split(",")(1).Trim, " ")).Trim
                                                 .Podmiot.Adres.Ulica = buf_da.Split(",")(0)
@@ -881,11 +881,11 @@ Module Wczytaj_CSV_z_US
                                         End If
 
                                     Case Else
-                                        .Podmiot.Nazwa_rozbij_na_123(CStr(r("NAZWADOSTAWCY") & "").ToString.Trim)
+                                        .Podmiot.Nazwa_rozbij_na_123(CStr(r("NAZWADOSTAWCY") & "").Trim)
 
 
                                         If Dt.Columns.Contains("ADRESDOSTAWCY") = True Then
-                                            Dim buf_da As String = CStr(r("ADRESDOSTAWCY") & "").ToString.Trim
+                                            Dim buf_da As String = CStr(r("ADRESDOSTAWCY") & "").Trim
                                             Try
                                                 .Podmiot.Adres.KodPocztowy = Mid(buf_da.Split(",")(1).Trim, 1, InStr(buf_da.Split(",")(1).Trim, " ")).Trim
                                                 .Podmiot.Adres.Ulica = buf_da.Split(",")(0)
