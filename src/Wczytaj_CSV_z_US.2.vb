@@ -117,7 +117,7 @@ Module Wczytaj_CSV_z_US
         liczba_plikow = 0
         Wczytano = 0
 
-        For Each Plikm In LISTA_PLIKOW
+        For Each Plik In LISTA_PLIKOW
             Dim DT As New DataTable
             module_jk_progres.JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
             liczba_plikow += 1
@@ -125,7 +125,7 @@ Module Wczytaj_CSV_z_US
             System.Windows.Forms.Application.DoEvents()
             Try
 
-                Dim readStream1 As New StreamReader(Plikm, OBS_encodgi)
+                Dim readStream1 As New StreamReader(Plik, OBS_encodgi)
                 Dim tmp As String = readStream1.ReadToEnd()
                 readStream1.Close()
 
@@ -134,7 +134,7 @@ Module Wczytaj_CSV_z_US
                 tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 ' This part keeps the folder with its trailing backslash, e.g. C:\Rej\s.csv gives
                 ' C:\Rej\. The temp copy, schema.ini and the Data Source all use that folder.
-                Dim OBS_writeStream1 As New StreamWriter(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "tmp_plik.csv", False, OBS_encodgi)
+                Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encodgi)
                 OBS_writeStream1.Write(tmp)
                 OBS_writeStream1.Flush()
                 OBS_writeStream1.Close()
@@ -142,7 +142,7 @@ Module Wczytaj_CSV_z_US
                 ' The ACE text driver reads schema.ini from the folder named in Data Source, using
                 ' the section whose name matches the table file. So the file is written next to
                 ' the source file and names tmp_plik.csv.
-                Using fs As FileStream = New FileStream(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "schema.ini", FileMode.Create, FileAccess.Write)
+                Using fs As FileStream = New FileStream(Mid(Plik, 1, InStrRev(Plik, "\")) & "schema.ini", FileMode.Create, FileAccess.Write)
                     Using writer As StreamWriter = New StreamWriter(fs)
                         writer.WriteLine("[tmp_plik.csv]")
                         writer.WriteLine("ColNameHeader=True")
@@ -152,7 +152,7 @@ Module Wczytaj_CSV_z_US
                         writer.WriteLine("DecimalSymbol=.")
                         writer.WriteLine("DateTimeFormat=dd-MMM-yy")
 
-                        Dim reader1 As New StreamReader(Plikm, OBS_encodgi)
+                        Dim reader1 As New StreamReader(Plik, OBS_encodgi)
                         ' The header is read from the source file, not the temp copy. An empty
                         ' file makes ReadLine return Nothing, Split throws after the file is
                         ' closed, and the outer catch reports the file.
@@ -174,7 +174,7 @@ Module Wczytaj_CSV_z_US
                 Dim conn As String
                 ' The suffix chosen from the encoding setting is appended right after
                 ' ImportMixedTypes=Text, inside the quoted Extended Properties.
-                conn = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Mid(Plikm, 1, InStrRev(Plikm, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1;ImportMixedTypes=Text" & OBS_dopisek & """"
+                conn = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Mid(Plik, 1, InStrRev(Plik, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1;ImportMixedTypes=Text" & OBS_dopisek & """"
 
                 Dim polecenie As String
 
@@ -196,8 +196,8 @@ Module Wczytaj_CSV_z_US
                 DbConnection.Dispose()
 
                 Try
-                    File.Delete(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "tmp_plik.csv")
-                    File.Delete(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "schema.ini")
+                    File.Delete(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv")
+                    File.Delete(Mid(Plik, 1, InStrRev(Plik, "\")) & "schema.ini")
                 Catch ex As Exception
                     oo()
                 End Try
@@ -595,7 +595,7 @@ Module Wczytaj_CSV_z_US
                 module_jk_progres.JK_Progres_Ukryj(JK_Progres)
                 ' An error stops only the current file. Documents added from earlier files stay,
                 ' and the loop goes on with the next file.
-                JK_Komunikat(_Tlo.Pomaranczowy, _Ikona.Wykrzyknik, "Błąd (plik:" & Plikm & ")", ex.Message, "", _Button_Ikona.OK, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
+                JK_Komunikat(_Tlo.Pomaranczowy, _Ikona.Wykrzyknik, "Błąd (plik:" & Plik & ")", ex.Message, "", _Button_Ikona.OK, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
             End Try
             module_jk_progres.JK_Progres_Ukryj(JK_Progres)
         Next
@@ -675,7 +675,7 @@ Module Wczytaj_CSV_z_US
         liczba_plikow = 0
         Wczytano = 0
 
-        For Each Plikm In LISTA_PLIKOW
+        For Each Plik In LISTA_PLIKOW
             Dim DT As New DataTable
             module_jk_progres.JK_Progres_Pokaz_Center_Form(_form, JK_Progres)
             liczba_plikow += 1
@@ -683,20 +683,20 @@ Module Wczytaj_CSV_z_US
             System.Windows.Forms.Application.DoEvents()
             Try
 
-                Dim readStream1 As New StreamReader(Plikm, OBS_encodgi)
+                Dim readStream1 As New StreamReader(Plik, OBS_encodgi)
                 Dim tmp As String = readStream1.ReadToEnd()
                 readStream1.Close()
 
                 tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 ' The temp copy is written in the encoding the source was read with, and the
                 ' connection string below tells the driver so, as in the sales reader.
-                Dim OBS_writeStream1 As New StreamWriter(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "tmp_plik.csv", False, OBS_encodgi)
+                Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encodgi)
                 OBS_writeStream1.Write(tmp)
                 OBS_writeStream1.Flush()
                 OBS_writeStream1.Close()
 
 
-                Using fs As FileStream = New FileStream(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "schema.ini", FileMode.Create, FileAccess.Write)
+                Using fs As FileStream = New FileStream(Mid(Plik, 1, InStrRev(Plik, "\")) & "schema.ini", FileMode.Create, FileAccess.Write)
                     Using writer As StreamWriter = New StreamWriter(fs)
                         writer.WriteLine("[tmp_plik.csv]")
                         writer.WriteLine("ColNameHeader=True")
@@ -705,7 +705,7 @@ Module Wczytaj_CSV_z_US
                         writer.WriteLine("DecimalSymbol=.")
                         writer.WriteLine("DateTimeFormat=dd-MMM-yy")
 
-                        Dim reader1 As New StreamReader(Plikm, OBS_encodgi)
+                        Dim reader1 As New StreamReader(Plik, OBS_encodgi)
                         Dim naglowek As String = reader1.ReadLine()
                         reader1.Close()
                         Dim fields As String() = naglowek.Split(CChar(";"))
@@ -720,7 +720,7 @@ Module Wczytaj_CSV_z_US
 
 
                 Dim conn As String
-                conn = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Mid(Plikm, 1, InStrRev(Plikm, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1" & OBS_dopisek & """"
+                conn = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Mid(Plik, 1, InStrRev(Plik, "\")) & ";Extended Properties=""Text;HDR=Yes;IMEX=1" & OBS_dopisek & """"
 
                 Dim polecenie As String
 
@@ -740,8 +740,8 @@ Module Wczytaj_CSV_z_US
                 DbConnection.Dispose()
 
                 Try
-                    File.Delete(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "tmp_plik.csv")
-                    File.Delete(Mid(Plikm, 1, InStrRev(Plikm, "\")) & "schema.ini")
+                    File.Delete(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv")
+                    File.Delete(Mid(Plik, 1, InStrRev(Plik, "\")) & "schema.ini")
                 Catch ex As Exception
                     oo()
                 End Try
@@ -929,7 +929,7 @@ Module Wczytaj_CSV_z_US
 
             Catch ex As Exception
                 module_jk_progres.JK_Progres_Ukryj(JK_Progres)
-                JK_Komunikat(_Tlo.Pomaranczowy, _Ikona.Wykrzyknik, "Błąd (plik:" & Plikm & ")", ex.Message, "", _Button_Ikona.OK, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
+                JK_Komunikat(_Tlo.Pomaranczowy, _Ikona.Wykrzyknik, "Błąd (plik:" & Plik & ")", ex.Message, "", _Button_Ikona.OK, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
             End Try
             module_jk_progres.JK_Progres_Ukryj(JK_Progres)
         Next
