@@ -42,7 +42,7 @@ Module Wczytaj_CSV_z_US
 
         Dim LISTA_PLIKOW As New List(Of String)
         Dim OBS_dopisek As String
-        Dim OBS_encodgi As Encoding
+        Dim OBS_encoding As Encoding
         Dim _typ_kodowania As String
         Dim liczba_plikow As Integer
         Dim Wczytano As Integer
@@ -92,19 +92,19 @@ Module Wczytaj_CSV_z_US
 
         _form.Refresh()
         OBS_dopisek = ";CharacterSet=ANSI"
-        OBS_encodgi = System.Text.Encoding.Default
+        OBS_encoding = System.Text.Encoding.Default
 
         ' An unknown or empty setting keeps the defaults set above: the ANSI code page for
         ' reading, for the temp copy and for the driver.
         Select Case Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
             Case "windows-1250".ToUpper
-                OBS_encodgi = System.Text.Encoding.Default
+                OBS_encoding = System.Text.Encoding.Default
                 OBS_dopisek = ";CharacterSet=1250"
             Case "UTF-8".ToUpper
-                OBS_encodgi = System.Text.Encoding.UTF8
+                OBS_encoding = System.Text.Encoding.UTF8
                 OBS_dopisek = ";CharacterSet=65001"
             Case "CP852".ToUpper
-                OBS_encodgi = System.Text.Encoding.GetEncoding(852)
+                OBS_encoding = System.Text.Encoding.GetEncoding(852)
                 OBS_dopisek = ";CharacterSet=ANSI"
         End Select
 
@@ -125,7 +125,7 @@ Module Wczytaj_CSV_z_US
             System.Windows.Forms.Application.DoEvents()
             Try
 
-                Dim readStream1 As New StreamReader(Plik, OBS_encodgi)
+                Dim readStream1 As New StreamReader(Plik, OBS_encoding)
                 Dim tmp As String = readStream1.ReadToEnd()
                 readStream1.Close()
 
@@ -134,7 +134,7 @@ Module Wczytaj_CSV_z_US
                 tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 ' This part keeps the folder with its trailing backslash, e.g. C:\Rej\s.csv gives
                 ' C:\Rej\. The temp copy, schema.ini and the Data Source all use that folder.
-                Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encodgi)
+                Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encoding)
                 OBS_writeStream1.Write(tmp)
                 OBS_writeStream1.Flush()
                 OBS_writeStream1.Close()
@@ -152,7 +152,7 @@ Module Wczytaj_CSV_z_US
                         writer.WriteLine("DecimalSymbol=.")
                         writer.WriteLine("DateTimeFormat=dd-MMM-yy")
 
-                        Dim reader1 As New StreamReader(Plik, OBS_encodgi)
+                        Dim reader1 As New StreamReader(Plik, OBS_encoding)
                         ' The header is read from the source file, not the temp copy. An empty
                         ' file makes ReadLine return Nothing, Split throws after the file is
                         ' closed, and the outer catch reports the file.
@@ -611,7 +611,7 @@ Module Wczytaj_CSV_z_US
 
         Dim LISTA_PLIKOW As New List(Of String)
         Dim OBS_dopisek As String
-        Dim OBS_encodgi As Encoding
+        Dim OBS_encoding As Encoding
         Dim _typ_kodowania As String
         Dim liczba_plikow As Integer
         Dim Wczytano As Integer
@@ -654,18 +654,18 @@ Module Wczytaj_CSV_z_US
         End If
         _form.Refresh()
         OBS_dopisek = ";CharacterSet=ANSI"
-        OBS_encodgi = System.Text.Encoding.Default
+        OBS_encoding = System.Text.Encoding.Default
 
 
         Select Case Rejestr_Odczytaj("Typ kodowania pliku", False).ToString.Trim.ToUpper
             Case "windows-1250".ToUpper
-                OBS_encodgi = System.Text.Encoding.Default
+                OBS_encoding = System.Text.Encoding.Default
                 OBS_dopisek = ";CharacterSet=1250"
             Case "UTF-8".ToUpper
-                OBS_encodgi = System.Text.Encoding.UTF8
+                OBS_encoding = System.Text.Encoding.UTF8
                 OBS_dopisek = ";CharacterSet=65001"
             Case "CP852".ToUpper
-                OBS_encodgi = System.Text.Encoding.GetEncoding(852)
+                OBS_encoding = System.Text.Encoding.GetEncoding(852)
                 OBS_dopisek = ";CharacterSet=ANSI"
         End Select
 
@@ -683,14 +683,14 @@ Module Wczytaj_CSV_z_US
             System.Windows.Forms.Application.DoEvents()
             Try
 
-                Dim readStream1 As New StreamReader(Plik, OBS_encodgi)
+                Dim readStream1 As New StreamReader(Plik, OBS_encoding)
                 Dim tmp As String = readStream1.ReadToEnd()
                 readStream1.Close()
 
                 tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 ' The temp copy is written in the encoding the source was read with, and the
                 ' connection string below tells the driver so, as in the sales reader.
-                Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encodgi)
+                Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encoding)
                 OBS_writeStream1.Write(tmp)
                 OBS_writeStream1.Flush()
                 OBS_writeStream1.Close()
@@ -705,7 +705,7 @@ Module Wczytaj_CSV_z_US
                         writer.WriteLine("DecimalSymbol=.")
                         writer.WriteLine("DateTimeFormat=dd-MMM-yy")
 
-                        Dim reader1 As New StreamReader(Plik, OBS_encodgi)
+                        Dim reader1 As New StreamReader(Plik, OBS_encoding)
                         Dim naglowek As String = reader1.ReadLine()
                         reader1.Close()
                         Dim fields As String() = naglowek.Split(CChar(";"))
