@@ -126,16 +126,16 @@ Module Wczytaj_CSV_z_US
             Try
 
                 Dim readStream1 As New StreamReader(Plik, OBS_encoding)
-                Dim tmp As String = readStream1.ReadToEnd()
+                Dim tresc As String = readStream1.ReadToEnd()
                 readStream1.Close()
 
                 ' Bare LF line ends are widened so that every row ends in CRLF before the text
                 ' driver reads the temp copy; CRLF stays as it is.
-                tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
+                tresc = tresc.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 ' This part keeps the folder with its trailing backslash, e.g. C:\Rej\s.csv gives
                 ' C:\Rej\. The temp copy, schema.ini and the Data Source all use that folder.
                 Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encoding)
-                OBS_writeStream1.Write(tmp)
+                OBS_writeStream1.Write(tresc)
                 OBS_writeStream1.Flush()
                 OBS_writeStream1.Close()
 
@@ -684,14 +684,14 @@ Module Wczytaj_CSV_z_US
             Try
 
                 Dim readStream1 As New StreamReader(Plik, OBS_encoding)
-                Dim tmp As String = readStream1.ReadToEnd()
+                Dim tresc As String = readStream1.ReadToEnd()
                 readStream1.Close()
 
-                tmp = tmp.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
+                tresc = tresc.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 ' The temp copy is written in the encoding the source was read with, and the
                 ' connection string below tells the driver so, as in the sales reader.
                 Dim OBS_writeStream1 As New StreamWriter(Mid(Plik, 1, InStrRev(Plik, "\")) & "tmp_plik.csv", False, OBS_encoding)
-                OBS_writeStream1.Write(tmp)
+                OBS_writeStream1.Write(tresc)
                 OBS_writeStream1.Flush()
                 OBS_writeStream1.Close()
 
