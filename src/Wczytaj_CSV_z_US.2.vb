@@ -233,7 +233,7 @@ Module Wczytaj_CSV_z_US
                             OBS_DOK_Wczytywany_Wiersz = New Dokument_VAT_Class
                             ' The Unicode replacement character is stripped. It shows up where
                             ' source bytes did not match the chosen encoding.
-                            OBS_DOK_Wczytywany_Wiersz.NrDokumentu = (Row("DOWODSPRZEDAZY").ToString & "").ToString.Replace("�", "")
+                            OBS_DOK_Wczytywany_Wiersz.NrDokumentu = Row("DOWODSPRZEDAZY").ToString.Replace("�", "")
                             OBS_DOK_Wczytywany_Wiersz.TypRejestru = Dokument_VAT_Class._TypRejestru.Sprzedaz
                             OBS_DOK_Wczytywany_Wiersz.Rejestr = "Sprzedaż"
 
