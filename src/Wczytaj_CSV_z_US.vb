@@ -479,7 +479,7 @@ Module Wczytaj_CSV_z_US
                                         ' rounds to 8. Netto is never zero here because of the
                                         ' check above. A correction with both amounts negative
                                         ' still gives a positive rate.
-                                        .StawkaVAT = Math.Round(CDbl((.VAT * 100) / .Netto), 0, MidpointRounding.AwayFromZero)
+                                        .StawkaVAT = Math.Round(.VAT * 100 / .Netto, 0, MidpointRounding.AwayFromZero)
                                     End With
                                     _Dok_VAT.Pozycje_AddNew(_Poz)
                                     _Dok_VAT.RodzajTransakcji = RodzajTransakcji_Enum.tI_
@@ -502,7 +502,7 @@ Module Wczytaj_CSV_z_US
                                         Else
                                             .VAT = 0
                                         End If
-                                        .StawkaVAT = Math.Round(CDbl((.VAT * 100) / .Netto), 0, MidpointRounding.AwayFromZero)
+                                        .StawkaVAT = Math.Round(.VAT * 100 / .Netto, 0, MidpointRounding.AwayFromZero)
                                     End With
                                     _Dok_VAT.Pozycje_AddNew(_Poz)
                                     _Dok_VAT.RodzajTransakcji = RodzajTransakcji_Enum.tL_
@@ -525,7 +525,7 @@ Module Wczytaj_CSV_z_US
                                         Else
                                             .VAT = 0
                                         End If
-                                        .StawkaVAT = Math.Round(CDbl((.VAT * 100) / .Netto), 0, MidpointRounding.AwayFromZero)
+                                        .StawkaVAT = Math.Round(.VAT * 100 / .Netto, 0, MidpointRounding.AwayFromZero)
 
                                     End With
                                     _Dok_VAT.Pozycje_AddNew(_Poz)
@@ -549,7 +549,7 @@ Module Wczytaj_CSV_z_US
                                         Else
                                             .VAT = 0
                                         End If
-                                        .StawkaVAT = Math.Round(CDbl((.VAT * 100) / .Netto), 0, MidpointRounding.AwayFromZero)
+                                        .StawkaVAT = Math.Round(.VAT * 100 / .Netto, 0, MidpointRounding.AwayFromZero)
 
                                     End With
                                     _Dok_VAT.Pozycje_AddNew(_Poz)
@@ -594,7 +594,7 @@ Module Wczytaj_CSV_z_US
                                         Else
                                             .VAT = 0
                                         End If
-                                        .StawkaVAT = Math.Round(CDbl((.VAT * 100) / .Netto), 0, MidpointRounding.AwayFromZero)
+                                        .StawkaVAT = Math.Round(.VAT * 100 / .Netto, 0, MidpointRounding.AwayFromZero)
                                     End With
                                     _Dok_VAT.Pozycje_AddNew(_Poz)
                                     _Dok_VAT.RodzajTransakcji = RodzajTransakcji_Enum.tO_
@@ -919,7 +919,7 @@ Module Wczytaj_CSV_z_US
                                     .StawkaVAT_Flaga = StawkaVAT_Flaga_Enum.w_kwocie
                                     .VAT = CDbl(r("K_44").ToString.Replace(".", ","))
                                     ' Netto 200 and VAT 16 give a rate of 8.
-                                    .StawkaVAT = Math.Round(CDbl((.VAT * 100) / .Netto), 0, MidpointRounding.AwayFromZero)
+                                    .StawkaVAT = Math.Round(.VAT * 100 / .Netto, 0, MidpointRounding.AwayFromZero)
 
                                 End With
                                 _Dok_VAT.Pozycje_AddNew(_Poz)
@@ -938,7 +938,7 @@ Module Wczytaj_CSV_z_US
                                     .Netto = CDbl(r("K_45").ToString.Replace(".", ","))
                                     .StawkaVAT_Flaga = StawkaVAT_Flaga_Enum.w_kwocie
                                     .VAT = CDbl(r("K_46").ToString.Replace(".", ","))
-                                    .StawkaVAT = Math.Round(CDbl((.VAT * 100) / .Netto), 0, MidpointRounding.AwayFromZero)
+                                    .StawkaVAT = Math.Round(.VAT * 100 / .Netto, 0, MidpointRounding.AwayFromZero)
 
                                 End With
                                 _Dok_VAT.Pozycje_AddNew(_Poz)
