@@ -55,11 +55,11 @@ Public Module JK_Struktury
         ''' </summary>
         Public Sub Nazwa_rozbij_na_123(ByVal Nazwa As String)
             Dim _Linie(2) As String
-            Dim l As Integer = 0
+            Dim _Nr_linii As Integer = 0
             For Each _Slowo In Nazwa.Split(" "c)
                 If _Slowo = "" Then Continue For
-                If l < 2 AndAlso _Linie(l) <> "" AndAlso (_Linie(l) & " " & _Slowo).Length > 50 Then l += 1
-                _Linie(l) = (_Linie(l) & " " & _Slowo).Trim
+                If _Nr_linii < 2 AndAlso _Linie(_Nr_linii) <> "" AndAlso (_Linie(_Nr_linii) & " " & _Slowo).Length > 50 Then _Nr_linii += 1
+                _Linie(_Nr_linii) = (_Linie(_Nr_linii) & " " & _Slowo).Trim
             Next
             Nazwa1 = Left(_Linie(0), 50)
             Nazwa2 = Left(_Linie(1), 50)
